@@ -1,0 +1,4 @@
+Partial Public Class Display
+    Inherits System.Web.UI.Page
+
+End Class
