@@ -6,7 +6,7 @@ Imports Newtonsoft.Json.Converters
 ''' JSON carries the status as its enum name rather than its number.
 ''' </summary>
 <Table("QueueRecords")>
-Public Class DBQueueRecord
+Partial Public Class DBQueueRecord
     <Key()>
     Public Property ID As Guid = Guid.NewGuid()
 

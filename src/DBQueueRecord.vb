@@ -1,8 +1,7 @@
 Imports System.ComponentModel.DataAnnotations
 Imports System.ComponentModel.DataAnnotations.Schema
 
-<Table("QueueRecords")>
-Public Class DBQueueRecord
+Partial Public Class DBQueueRecord
 
     ''' <summary>
     ''' The key is assigned on construction, so a record has its ID before SaveChanges.
@@ -11,16 +10,7 @@ Public Class DBQueueRecord
         ID = Guid.NewGuid()
     End Sub
 
-    <Key>
-    Public Property ID As Guid
-
 #Region "Required Properties"
-    ''' <summary>
-    ''' A Long always has a value, so Required here only makes the column non-nullable.
-    ''' </summary>
-    <Required>
-    Public Property TicketNumber As Long
-
     <Required>
     Public Property IssuedUTC As DateTime
 #End Region

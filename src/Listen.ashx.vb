@@ -42,9 +42,14 @@ Public Class Listen
         context.Response.Write(JsonConvert.SerializeObject(state))
     End Sub
 
-    Public Async Function WebSocketRequestHandler(ByVal webSocketContext As AspNetWebSocketContext) As Threading.Tasks.Task
+    Public Function WebSocketRequestHandler(ByVal webSocketContext As AspNetWebSocketContext) As Threading.Tasks.Task
+        ' The async part takes only the WebSocket, so no state machine holds a System.Web.WebSockets
+        ' type that a host may lack.
+        Return WebSocketRequestHandler(webSocketContext.WebSocket)
+    End Function
 
-        Dim websocket As WebSocket = webSocketContext.WebSocket
+    Private Async Function WebSocketRequestHandler(ByVal websocket As WebSocket) As Threading.Tasks.Task
+
         Dim cancellationToken As CancellationToken = New CancellationToken()
 
         ' Using disposes the channel however the loop ends, including when a send throws.

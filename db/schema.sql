@@ -1,0 +1,56 @@
+-- The tables of the DB* classes, for MariaDB through MySql.Data.Entity 6.9.5. Database.vb sets a
+-- null initializer, so Entity Framework never creates them itself.
+CREATE TABLE IF NOT EXISTS QueueRecords (
+  ID CHAR(36) BINARY NOT NULL PRIMARY KEY,
+  TicketNumber VARCHAR(2) NOT NULL,
+  Status TINYINT UNSIGNED NOT NULL,
+  CreatedBy VARCHAR(100) NOT NULL,
+  CreatedUTC DATETIME(6) NOT NULL,
+  AcquiredBy VARCHAR(100) NULL,
+  AcquiredUTC DATETIME(6) NULL,
+  IssuedUTC DATETIME(6) NOT NULL
+);
+
+CREATE TABLE IF NOT EXISTS Config (
+  `Key` VARCHAR(128) NOT NULL PRIMARY KEY,
+  Value VARCHAR(100) NULL
+);
+
+CREATE TABLE IF NOT EXISTS AuthenticatedClients (
+  ID CHAR(36) BINARY NOT NULL PRIMARY KEY,
+  ClientName VARCHAR(100) NULL,
+  AccessToken VARCHAR(64) NOT NULL,
+  ExpiresUTC DATETIME(6) NOT NULL
+);
+
+CREATE TABLE IF NOT EXISTS Users (
+  ID CHAR(36) BINARY NOT NULL PRIMARY KEY,
+  Username VARCHAR(250) NOT NULL,
+  PasswordSalt VARBINARY(32) NOT NULL,
+  PasswordHash VARBINARY(32) NOT NULL,
+  Enabled TINYINT(1) NOT NULL
+);
+
+CREATE TABLE IF NOT EXISTS Adverts (
+  ID CHAR(36) BINARY NOT NULL PRIMARY KEY,
+  Sequence INT NOT NULL,
+  Name VARCHAR(250) NOT NULL,
+  FileName VARCHAR(250) NOT NULL,
+  LengthSeconds DECIMAL(18,2) NOT NULL,
+  MimeType VARCHAR(100) NOT NULL,
+  DisplayType INT NOT NULL,
+  Impressions INT NOT NULL,
+  UploadTicketNum CHAR(36) BINARY NULL,
+  Enabled TINYINT(1) NOT NULL,
+  CreatedBy CHAR(36) BINARY NOT NULL,
+  CreatedUTC DATETIME(6) NOT NULL,
+  UpdatedBy CHAR(36) BINARY NULL,
+  UpdatedUTC DATETIME(6) NULL
+);
+
+CREATE TABLE IF NOT EXISTS Sessions (
+  ID CHAR(36) BINARY NOT NULL PRIMARY KEY,
+  SessionKey VARCHAR(64) NOT NULL,
+  SessionExpiryUTC DATETIME(6) NULL,
+  UserID CHAR(36) BINARY NULL
+);
