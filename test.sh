@@ -12,7 +12,8 @@ dotnet build "$ROOT/tests/LineQueueTicketingDisplay.Tests.vbproj" -nologo -v q
 # The web root is a copy of src/ whose Web.config points at the test database.
 cp -r "$ROOT/src" "$WEB_ROOT"
 sed -i "s/port=3307/port=$DB_PORT/g" "$WEB_ROOT/Web.config"
-export LQ_WEB_CONFIG=$WEB_ROOT/Web.config
+# The tests run the application's code in-process too, with the same settings.
+cp "$WEB_ROOT/Web.config" "$ROOT/tests/bin/Debug/net48/LineQueueTicketingDisplay.Tests.dll.config"
 "$ROOT/start.sh" >"$DATA_DIR/start.log" 2>&1 &
 server=$!
 trap 'rc=$?; kill $server 2>/dev/null; wait $server 2>/dev/null || true; exit $rc' EXIT
