@@ -28,9 +28,10 @@ GRANT ALL ON linequeue.* TO 'linequeue'@'127.0.0.1';
 SQL
 mariadb --socket="$DATA_DIR/db.sock" -uroot linequeue <"$ROOT/db/schema.sql"
 
-# Build: front-end packages from the npm registry, then the application into src/bin/.
+# Build: front-end packages from the npm registry, then the application and the Mono adapter
+# (stubs/MonoOwinAdapter, which references it) into src/bin/.
 if [ -f "$ROOT/src/package.json" ]; then (cd "$ROOT/src" && npm install --no-audit --no-fund --silent); fi
-dotnet build "$ROOT/src/LineQueueTicketingDisplay.vbproj" -nologo -v q
+dotnet build "$ROOT/stubs/MonoOwinAdapter/MonoOwinAdapter.vbproj" -nologo -v q
 
 # Host: mono-fastcgi-server4 behind nginx.
 rm -f "$DATA_DIR/fastcgi.sock"

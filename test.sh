@@ -9,6 +9,7 @@ rm -rf "$DATA_DIR"
 mkdir -p "$DATA_DIR"
 if [ -f "$ROOT/src/package.json" ]; then (cd "$ROOT/src" && npm install --no-audit --no-fund --silent); fi
 dotnet build "$ROOT/tests/LineQueueTicketingDisplay.Tests.vbproj" -nologo -v q
+dotnet build "$ROOT/stubs/MonoOwinAdapter/MonoOwinAdapter.vbproj" -nologo -v q
 # The web root is a copy of src/ whose Web.config points at the test database.
 cp -r "$ROOT/src" "$WEB_ROOT"
 sed -i "s/port=3307/port=$DB_PORT/g" "$WEB_ROOT/Web.config"
