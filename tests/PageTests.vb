@@ -1,46 +1,47 @@
 Imports System.Text.RegularExpressions
 
+''' <summary>
+''' A browser in miniature: keeps the SessionKey cookie and posts forms with their hidden fields.
+''' </summary>
+Public Class Browser
+    Public SessionKey As String
+
+    Public Function Open(strPath As String, Optional dctFields As Dictionary(Of String, String) = Nothing) As HttpResponseMessage
+        Dim hrm As New HttpRequestMessage(If(dctFields Is Nothing, HttpMethod.Get, HttpMethod.Post), strPath)
+        If dctFields IsNot Nothing Then
+            Dim strPage = Open(strPath).Content.ReadAsStringAsync().Result
+            For Each m As Match In Regex.Matches(strPage, "<input type=""hidden"" name=""([^""]+)"" id=""[^""]*"" value=""([^""]*)""")
+                dctFields(m.Groups(1).Value) = Net.WebUtility.HtmlDecode(m.Groups(2).Value)
+            Next
+            hrm.Content = New FormUrlEncodedContent(dctFields)
+        End If
+        If SessionKey IsNot Nothing Then hrm.Headers.Add("Cookie", "SessionKey=" & SessionKey)
+        Dim hrmResp As HttpResponseMessage
+        Using hc = NewClient()
+            hrmResp = hc.SendAsync(hrm).Result
+        End Using
+        Dim astrCookies As IEnumerable(Of String) = Nothing
+        If hrmResp.Headers.TryGetValues("Set-Cookie", astrCookies) Then
+            For Each strCookie In astrCookies.Where(Function(c) c.StartsWith("SessionKey="))
+                SessionKey = strCookie.Substring(11).Split(";"c)(0)
+            Next
+        End If
+        Return hrmResp
+    End Function
+
+    Public Function Login(strUsername As String, strPassword As String) As HttpResponseMessage
+        Return Open("Login.aspx", New Dictionary(Of String, String) From {
+            {"ctl00$body$txtUsername", strUsername}, {"ctl00$body$txtPassword", strPassword}, {"ctl00$body$butLogin", "Login"}})
+    End Function
+
+    Public Function Html(strPath As String) As String
+        Return Open(strPath).Content.ReadAsStringAsync().Result
+    End Function
+End Class
+
 Public Class PageTests
-    ''' <summary>
-    ''' A browser in miniature: keeps the SessionKey cookie and posts forms with their hidden fields.
-    ''' </summary>
-    Private Class Browser
-        Public SessionKey As String
 
-        Public Function Open(strPath As String, Optional dctFields As Dictionary(Of String, String) = Nothing) As HttpResponseMessage
-            Dim hrm As New HttpRequestMessage(If(dctFields Is Nothing, HttpMethod.Get, HttpMethod.Post), strPath)
-            If dctFields IsNot Nothing Then
-                Dim strPage = Open(strPath).Content.ReadAsStringAsync().Result
-                For Each m As Match In Regex.Matches(strPage, "<input type=""hidden"" name=""([^""]+)"" id=""[^""]*"" value=""([^""]*)""")
-                    dctFields(m.Groups(1).Value) = Net.WebUtility.HtmlDecode(m.Groups(2).Value)
-                Next
-                hrm.Content = New FormUrlEncodedContent(dctFields)
-            End If
-            If SessionKey IsNot Nothing Then hrm.Headers.Add("Cookie", "SessionKey=" & SessionKey)
-            Dim hrmResp As HttpResponseMessage
-            Using hc = NewClient()
-                hrmResp = hc.SendAsync(hrm).Result
-            End Using
-            Dim astrCookies As IEnumerable(Of String) = Nothing
-            If hrmResp.Headers.TryGetValues("Set-Cookie", astrCookies) Then
-                For Each strCookie In astrCookies.Where(Function(c) c.StartsWith("SessionKey="))
-                    SessionKey = strCookie.Substring(11).Split(";"c)(0)
-                Next
-            End If
-            Return hrmResp
-        End Function
-
-        Public Function Login(strUsername As String, strPassword As String) As HttpResponseMessage
-            Return Open("Login.aspx", New Dictionary(Of String, String) From {
-                {"ctl00$body$txtUsername", strUsername}, {"ctl00$body$txtPassword", strPassword}, {"ctl00$body$butLogin", "Login"}})
-        End Function
-
-        Public Function Html(strPath As String) As String
-            Return Open(strPath).Content.ReadAsStringAsync().Result
-        End Function
-    End Class
-
-    Private Shared Function CreateUser(strUsername As String, strPassword As String) As DBUser
+    Public Shared Function CreateUser(strUsername As String, strPassword As String) As DBUser
         Return InProcess.Run(Function() UserManager.CreateNewUserAsync(strUsername & Guid.NewGuid().ToString("N"), strPassword).Result)
     End Function
 

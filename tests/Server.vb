@@ -11,17 +11,18 @@ Public Module Server
         Return New HttpClient(New HttpClientHandler With {.UseCookies = False, .AllowAutoRedirect = False}) With {.BaseAddress = New Uri(BaseUrl)}
     End Function
 
-    Public Function Send(strMethod As String, strPath As String, Optional objBody As Object = Nothing, Optional strToken As String = Nothing) As HttpResponseMessage
+    Public Function Send(strMethod As String, strPath As String, Optional objBody As Object = Nothing, Optional strToken As String = Nothing, Optional strSessionKey As String = Nothing) As HttpResponseMessage
         Dim hrm As New HttpRequestMessage(New HttpMethod(strMethod), strPath)
         If objBody IsNot Nothing Then hrm.Content = New StringContent(Newtonsoft.Json.JsonConvert.SerializeObject(objBody), Text.Encoding.UTF8, "application/json")
         If strToken IsNot Nothing Then hrm.Headers.Add("Authorization", "Bearer " & strToken)
+        If strSessionKey IsNot Nothing Then hrm.Headers.Add("Cookie", "SessionKey=" & strSessionKey)
         Using hc = NewClient()
             Return hc.SendAsync(hrm).Result
         End Using
     End Function
 
-    Public Function Api(strMethod As String, strPath As String, Optional objBody As Object = Nothing, Optional strToken As String = Nothing) As JToken
-        Dim hrm = Send(strMethod, strPath, objBody, strToken)
+    Public Function Api(strMethod As String, strPath As String, Optional objBody As Object = Nothing, Optional strToken As String = Nothing, Optional strSessionKey As String = Nothing) As JToken
+        Dim hrm = Send(strMethod, strPath, objBody, strToken, strSessionKey)
         Dim strBody = hrm.Content.ReadAsStringAsync().Result
         Return If(strBody = "", Nothing, JToken.Parse(strBody))
     End Function
