@@ -23,4 +23,5 @@ for _ in $(seq 120); do
   kill -0 $server 2>/dev/null || { cat "$DATA_DIR/start.log"; exit 1; }
   sleep 1
 done
-dotnet test "$ROOT/tests/LineQueueTicketingDisplay.Tests.vbproj" --no-build -nologo
+dotnet test "$ROOT/tests/LineQueueTicketingDisplay.Tests.vbproj" --no-build -nologo | tee "$DATA_DIR/test.log"
+sed -n 's/.*Failed: *\([0-9]*\), Passed: *\([0-9]*\), Skipped: *\([0-9]*\).*/\2 passed, \1 failed, \3 skipped/p' "$DATA_DIR/test.log"
