@@ -5,6 +5,16 @@ Public Class QueueTests
         Return Api("GET", "api/queue/enqueue", strToken:=m_strToken)
     End Function
 
+    ''' <summary>
+    ''' Leaves the queue with two tickets: the older acquired, the newer waiting.
+    ''' </summary>
+    Private Sub AcquiredAndWaiting(ByRef strAcquired As String, ByRef strWaiting As String)
+        EmptyQueue(m_strToken)
+        strAcquired = Enqueue()("TicketNumber").ToString()
+        strWaiting = Enqueue()("TicketNumber").ToString()
+        Api("GET", "api/queue/acquire", strToken:=m_strToken)
+    End Sub
+
     <Fact>
     Public Sub EnqueueAndListOldestFirst()
         EmptyQueue(m_strToken)
@@ -35,10 +45,8 @@ Public Class QueueTests
 
     <Fact>
     Public Sub ReleaseRemovesOnlyAnAcquiredTicket()
-        EmptyQueue(m_strToken)
-        Dim strAcquired = Enqueue()("TicketNumber").ToString()
-        Dim strWaiting = Enqueue()("TicketNumber").ToString()
-        Api("GET", "api/queue/acquire", strToken:=m_strToken)
+        Dim strAcquired As String = Nothing, strWaiting As String = Nothing
+        AcquiredAndWaiting(strAcquired, strWaiting)
 
         Assert.Equal(HttpStatusCode.NoContent, Send("DELETE", "api/queue/release/" & strWaiting, strToken:=m_strToken).StatusCode)
         Assert.Equal(HttpStatusCode.NoContent, Send("DELETE", "api/queue/release/" & strAcquired, strToken:=m_strToken).StatusCode)
@@ -49,10 +57,8 @@ Public Class QueueTests
 
     <Fact>
     Public Sub DeleteRemovesATicketWhateverItsStatus()
-        EmptyQueue(m_strToken)
-        Dim strAcquired = Enqueue()("TicketNumber").ToString()
-        Dim strWaiting = Enqueue()("TicketNumber").ToString()
-        Api("GET", "api/queue/acquire", strToken:=m_strToken)
+        Dim strAcquired As String = Nothing, strWaiting As String = Nothing
+        AcquiredAndWaiting(strAcquired, strWaiting)
 
         Assert.Equal(strAcquired, Api("DELETE", "api/queue/" & strAcquired, strToken:=m_strToken)("TicketNumber").ToString())
         Assert.Equal(strWaiting, Api("DELETE", "api/queue/" & strWaiting, strToken:=m_strToken)("TicketNumber").ToString())
