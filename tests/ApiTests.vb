@@ -6,6 +6,18 @@ Public Class ApiTests
     End Sub
 
     <Fact>
+    Public Sub HealthAnswersFalseWhenTheDatabaseCannotBeRead()
+        Dim strConnection = InProcess.Settings("ConnectionString").ToString()
+        InProcess.Settings("ConnectionString") = strConnection.Replace("port=", "port=1")
+        Try
+            Dim result = InProcess.Run(Function() New TestApiController().Text())
+            Assert.False(CType(result, Web.Http.Results.JsonResult(Of Boolean)).Content)
+        Finally
+            InProcess.Settings("ConnectionString") = strConnection
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SignInGivesTokenAndExpiry()
         Dim dtmBefore = DateTime.UtcNow
         Dim jt = Api("POST", "api/auth", New With {.ClientName = "SignInClient", .Key = AccessKey})

@@ -56,14 +56,16 @@ Public Module InProcess
     ''' and Entity Framework no entityFramework section. So the Web.config under test (copied beside
     ''' this assembly by test.sh) is handed to My.Settings, and EF gets MySQL in code.
     ''' </summary>
+    Public ReadOnly Settings As Configuration.ApplicationSettingsBase
+
     Sub New()
         AppDomain.CurrentDomain.SetData(".appDomain", "*")
         AppDomain.CurrentDomain.SetData(".appPath", Environment.GetEnvironmentVariable("WEB_ROOT") & "/")
         AppDomain.CurrentDomain.SetData(".appVPath", "/")
-        Dim settings = CType(GetType(AppConfig).Assembly.GetType("LineQueueTicketingDisplay.My.MySettings").GetProperty("Default").GetValue(Nothing), Configuration.ApplicationSettingsBase)
+        Settings = CType(GetType(AppConfig).Assembly.GetType("LineQueueTicketingDisplay.My.MySettings").GetProperty("Default").GetValue(Nothing), Configuration.ApplicationSettingsBase)
         Dim section = CType(Configuration.ConfigurationManager.GetSection("applicationSettings/LineQueueTicketingDisplay.My.MySettings"), Configuration.ClientSettingsSection)
         For Each element As Configuration.SettingElement In section.Settings
-            settings(element.Name) = element.Value.ValueXml.InnerText
+            Settings(element.Name) = element.Value.ValueXml.InnerText
         Next
         Data.Entity.DbConfiguration.SetConfiguration(New MySql.Data.Entity.MySqlEFConfiguration())
     End Sub
