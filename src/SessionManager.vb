@@ -17,7 +17,9 @@ Public Class SessionManager
     ''' Passing Nothing signs the current session out by clearing its UserID.
     ''' </summary>
     Public Shared Sub SetLoggedInUser(uUser As DBUser)
-        GetOrCreateSession.UserID = uUser?.ID
+        Dim objSession As DBSession = GetOrCreateSession()
+        objSession.UserID = uUser?.ID
+        If uUser IsNot Nothing Then RenewSessionKey(objSession)
         Database.Instance.SaveChanges()
     End Sub
 
@@ -93,6 +95,15 @@ Public Class SessionManager
         End If
     End Function
 
+    ''' <summary>
+    ''' Signing in gives the session a new key and cookie, so a key known before the sign-in
+    ''' never becomes a signed-in session.
+    ''' </summary>
+    Private Shared Sub RenewSessionKey(objSession As DBSession)
+        objSession.SessionKey = Security.GenerateSessionKey()
+        SetSessionCookie(objSession.SessionKey)
+    End Sub
+
     Private Shared Sub SetSessionCookie(strSessionKey As String)
         Dim objCookie As New HttpCookie("SessionKey", strSessionKey)
         ' The browser keeps the cookie indefinitely, so the server-side SessionExpiryUTC decides
@@ -116,6 +127,7 @@ Public Class SessionManager
     Public Shared Async Function SetLoggedInUserAsync(uUser As DBUser) As Task
         Dim objSession As DBSession = Await GetOrCreateSessionAsync()
         objSession.UserID = uUser?.ID
+        If uUser IsNot Nothing Then RenewSessionKey(objSession)
         Await Database.Instance.SaveChangesAsync()
     End Function
 

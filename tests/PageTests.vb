@@ -49,10 +49,15 @@ Public Class PageTests
     Public Sub SignInShowsTheUserMenuAndLogoutSignsOut()
         Dim dbu = CreateUser("pageuser", "secret")
         Dim b As New Browser()
+        b.Html("Login.aspx")
+        Dim strKeyBeforeSignIn = b.SessionKey
         Dim hrm = b.Login(dbu.Username, "secret")
         Assert.Equal(HttpStatusCode.Found, hrm.StatusCode)
         Assert.Equal("/", hrm.Headers.Location.OriginalString)
         Assert.Equal(64, b.SessionKey.Length)
+        ' Signing in renews the key: the one held before it stays signed out.
+        Assert.NotEqual(strKeyBeforeSignIn, b.SessionKey)
+        Assert.Contains("title=""Login""", New Browser With {.SessionKey = strKeyBeforeSignIn}.Html("Login.aspx"))
 
         Dim strPage = b.Html("Login.aspx")
         Assert.Contains(">" & dbu.Username & "<img", strPage)
