@@ -11,7 +11,7 @@ Public Class ButtonApiController
     ' Client is read from the request context, where the BearerAuth filter on this class stores
     ' it.
     Dim dbqr As DBQueueRecord = QueueManager.CreateTicket(BearerAuthAttribute.Client.ClientName)
-    LineQueueTicketingHub.PrintTicket(dbqr)
+    If dbqr IsNot Nothing Then LineQueueTicketingHub.PrintTicket(dbqr)
     Return Json(dbqr)
   End Function
 

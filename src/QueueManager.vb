@@ -113,9 +113,9 @@ Public Class QueueManager
                 i += 1
             Loop While lstTicketNumbers.Contains(strTicketNumber) And i < 100
 
-            ' i counts attempts. Once it reaches 100, no ticket is created, nothing is saved and
-            ' Nothing is returned.
-            If i < 100 Then
+            ' With all 100 numbers in use, the loop stops on a taken one: no ticket is created,
+            ' nothing is saved and Nothing is returned.
+            If Not lstTicketNumbers.Contains(strTicketNumber) Then
                 AppConfig.Instance.Save()
                 qrResult = New DBQueueRecord() With { _
                     .TicketNumber = strTicketNumber, _
@@ -128,7 +128,10 @@ Public Class QueueManager
             End If
         End SyncLock
         NotifyChangedShared()
-		LineQueueTicketingHub.QueueAdded(qrResult)
+
+        If qrResult IsNot Nothing Then
+			LineQueueTicketingHub.QueueAdded(qrResult)
+		End If
 		Return qrResult
     End Function
 
