@@ -242,11 +242,11 @@ Public Class Navbar
   ''' Visible False hides an entry whatever its LoginState is. DontCare, or any other value, shows
   ''' it. IsLoggedIn is queried once per entry.
   ''' </summary>
-  Private Function GetVisibleState(bmeEntry As NavItem) As Boolean
-    If Not bmeEntry.Visible Then
+  Private Function GetVisibleState(niEntry As NavItem) As Boolean
+    If Not niEntry.Visible Then
       Return False
     Else
-      Select Case bmeEntry.LoginState
+      Select Case niEntry.LoginState
         Case NavLoginState.LoggedInOnly
           Return SessionManager.IsLoggedIn()
         Case NavLoginState.LoggedOutOnly

@@ -22,7 +22,7 @@ Public Class SessionAuthAttribute
   ''' <summary>
   ''' Base authorization runs only when a logged-in user was found.
   ''' </summary>
-  Private Function au(actionContext As HttpActionContext, cancellationToken As CancellationToken) As Task
+  Private Function BaseOnAuthorizationAsync(actionContext As HttpActionContext, cancellationToken As CancellationToken) As Task
     Return MyBase.OnAuthorizationAsync(actionContext, cancellationToken)
   End Function
 
@@ -35,7 +35,7 @@ Public Class SessionAuthAttribute
       If HttpContext.Current IsNot Nothing Then
         HttpContext.Current.Items("AuthenticatedUser") = dbu
       End If
-      Await au(actionContext, cancellationToken)
+      Await BaseOnAuthorizationAsync(actionContext, cancellationToken)
     End If
 
   End Function

@@ -5,7 +5,7 @@ Public Class TestApiController
 
   <Route("api/test")>
   <HttpGet>
-  Function Text() As IHttpActionResult
+  Function Test() As IHttpActionResult
 
     Try
       ' ToList forces the query to run, so a database failure returns False.

@@ -10,7 +10,7 @@ Public Class ApiTests
         Dim strConnection = InProcess.Settings("ConnectionString").ToString()
         InProcess.Settings("ConnectionString") = strConnection.Replace("port=", "port=1")
         Try
-            Dim result = InProcess.Run(Function() New TestApiController().Text())
+            Dim result = InProcess.Run(Function() New TestApiController().Test())
             Assert.False(CType(result, Web.Http.Results.JsonResult(Of Boolean)).Content)
         Finally
             InProcess.Settings("ConnectionString") = strConnection
