@@ -113,8 +113,7 @@ Public Class AdvertApiController
             End If
 
             Dim stPath As String = Path.Combine(AppConfig.Instance.AdvertStoragePath, dbaAdvert.FileName)
-            Dim arrData(-1) As Byte
-            arrData = Convert.FromBase64String(aurRequest.Data)
+            Dim arrData As Byte() = Convert.FromBase64String(aurRequest.Data)
 
             Using fsFile As New FileStream(stPath, FileMode.Open, FileAccess.Write, FileShare.None)
                 If aurRequest.ChunkOffset < 0 OrElse aurRequest.ChunkOffset > fsFile.Length - arrData.Length Then

@@ -16,8 +16,7 @@ Public Class BearerAuthAttribute
   ''' </summary>
   Public Shared ReadOnly Property Client As DBAuthenticatedClient
     Get
-      Dim dbcl As DBAuthenticatedClient = TryCast(HttpContext.Current?.Items("AuthenticatedClient"), DBAuthenticatedClient)
-      Return dbcl
+      Return TryCast(HttpContext.Current?.Items("AuthenticatedClient"), DBAuthenticatedClient)
     End Get
   End Property
 

@@ -228,7 +228,6 @@ Public Class Navbar
         writer.RenderEndTag()
         writer.RenderEndTag()
       ElseIf TypeOf nic Is NavItemChildDivider Then
-        Dim nicd As NavItemChildDivider = nic
         writer.RenderBeginTag(HtmlTextWriterTag.Li)
         writer.AddAttribute(HtmlTextWriterAttribute.Class, "dropdown-divider")
         writer.RenderBeginTag(HtmlTextWriterTag.Hr)

@@ -14,8 +14,7 @@ Public Class SessionAuthAttribute
   ''' </summary>
   Public Shared ReadOnly Property User As DBUser
     Get
-      Dim dbu As DBUser = TryCast(HttpContext.Current?.Items("AuthenticatedUser"), DBUser)
-      Return dbu
+      Return TryCast(HttpContext.Current?.Items("AuthenticatedUser"), DBUser)
     End Get
   End Property
 
